@@ -201,6 +201,7 @@ Public Class VISAExample
 	Private Sub Check_Error(ByVal msg As String)
 		Dim inst_err As Integer
 		Dim err_text As String
+		Dim err_msg As String
 
 		SendCmd("SYSTem:ERRor?")
 		err_text = GetData()
@@ -213,10 +214,10 @@ Public Class VISAExample
 		Do While inst_err <> 0
 			loop_flag = 1
 
-			msg = "Error in: " & msg & vbLf
-			msg = msg & "Error Number: " & Str(inst_err) & vbLf & "Error Message: " & err_text
+			err_msg = "Error in: " & msg & vbLf
+			err_msg = err_msg & "Error Number: " & Str(inst_err) & vbLf & "Error Message: " & err_text
 
-			MsgBox(msg)
+			MsgBox(err_msg)
 			SendCmd("SYSTem:ERRor?")
 			err_text = GetData()
 			inst_err = CInt(Val(err_text))
